@@ -134,8 +134,7 @@ Public Class mclsZAIDY
 
         Dim intI As Integer
 
-        ' With no rows the loop never runs and the function returns False, so the main call
-        ' reports failure although the delete was committed.
+        FncZAIDY_Insert_Main = True
         For intI = 0 To mintMAX_CO - 1
             'データテーブルの行を在庫データテーブルに作成
             subZAITZ_SQL_Insert(intI)
@@ -201,8 +200,6 @@ Public Class mclsZAIDY
             drdTENPO.Close()
         Catch ex As Exception
             'エラーログ出力
-            Call mobjcommDB.psbログ出力ERR(mstrPGMID, mstrSQL, Nothing)
-
             Call mobjcommDB.psbログ出力ERR(mstrPGMID, mstrSQL, Nothing)
             fncSQL_DataTable_EXEC = False
         End Try
