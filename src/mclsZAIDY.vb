@@ -55,9 +55,9 @@ Public Class mclsZAIDY
             If FncZAIDY_SET_Main = True Then
                 ' The store list loads first so every store gets a row; a store with no
                 ' stocktaking before the date keeps the default 0.
-                FncZAIDY_SET_Main = FncZAITZ_SDate_get()
+                FncZAIDY_SET_Main = FncTANRI_SDate_get()
                 If FncZAIDY_SET_Main = True Then
-                    FncZAIDY_SET_Main = FncZAITZ_EDate_get()
+                    FncZAIDY_SET_Main = FncTANRI_EDate_get()
                     If FncZAIDY_SET_Main = True Then
                         '在庫テーブルの行数を取得
                         mintMAX_CO = mdtbZAIDY.Rows.Count
@@ -97,7 +97,7 @@ Public Class mclsZAIDY
         FncTENPO_All = fncSQL_DataTable_EXEC()
     End Function
 
-    Private Function FncZAITZ_SDate_get() As Boolean
+    Private Function FncTANRI_SDate_get() As Boolean
         '機能　　:SQL文を実行して、DataTableを取得する
         '引数　　:なし
         '戻り値　:True=正常終了、False=異常終了
@@ -110,10 +110,10 @@ Public Class mclsZAIDY
         mstrSQL = mstrSQL & "    AND  KAISYA = " & mintKAISYA
         mstrSQL = mstrSQL & "    AND  TAN_DATE < " & mintSDate
         mstrSQL = mstrSQL & "  GROUP BY CD "
-        FncZAITZ_SDate_get = fncSQL_DataTable_EXEC()
+        FncTANRI_SDate_get = fncSQL_DataTable_EXEC()
     End Function
 
-    Private Function FncZAITZ_EDate_get() As Boolean
+    Private Function FncTANRI_EDate_get() As Boolean
         '機能　　:SQL文を実行して、DataTableを取得する
         '引数　　:なし
         '戻り値　:True=正常終了、False=異常終了
@@ -124,7 +124,7 @@ Public Class mclsZAIDY
         mstrSQL = mstrSQL & "    AND  KAISYA = " & mintKAISYA
         mstrSQL = mstrSQL & "    AND  TAN_DATE < " & mintEDate
         mstrSQL = mstrSQL & "  GROUP BY CD "
-        FncZAITZ_EDate_get = fncSQL_DataTable_EXEC()
+        FncTANRI_EDate_get = fncSQL_DataTable_EXEC()
     End Function
 
     Private Function FncZAIDY_Insert_Main() As Boolean
@@ -137,14 +137,14 @@ Public Class mclsZAIDY
         FncZAIDY_Insert_Main = True
         For intI = 0 To mintMAX_CO - 1
             'データテーブルの行を在庫データテーブルに作成
-            subZAITZ_SQL_Insert(intI)
+            subZAIDY_SQL_Insert(intI)
             FncZAIDY_Insert_Main = fncsql_write_Exec()   'SQL実行
             ' Stops at the first failed insert; inserts already made stay committed.
             If FncZAIDY_Insert_Main = False Then Exit For
         Next
     End Function
 
-    Private Sub subZAITZ_SQL_Insert(ByVal intI As Integer)
+    Private Sub subZAIDY_SQL_Insert(ByVal intI As Integer)
         '機能        :棚卸データのレコードセット
         '引数        :在庫テーブルデータテーブル行数
         '戻り値      :なし
