@@ -43,7 +43,6 @@ Public Class mclsZAIDY
         ' TTENPO is the key, so each later Load merges its rows into the existing row of the same
         ' store instead of adding a duplicate.
         mdtbZAIDY.PrimaryKey = cols
-        mdtbZAIDY.Columns.Item("TTENPO").DefaultValue = 0
         mdtbZAIDY.Columns.Add("SDATE", GetType(Int64))
         mdtbZAIDY.Columns.Item("SDATE").DefaultValue = 0
         mdtbZAIDY.Columns.Add("EDATE", GetType(Int64))
@@ -184,8 +183,6 @@ Public Class mclsZAIDY
         '戻り値　:True=正常終了、False=異常終了
 
         Dim drdTENPO As System.Data.OracleClient.OracleDataReader = Nothing
-        Dim intI As Int32
-        intI = 0
 
         Try
             With mcmdMate
@@ -207,8 +204,6 @@ Public Class mclsZAIDY
 
     Private Function fncsql_write_Exec() As Boolean
 
-        Dim intROWS As Integer
-
         ' Each write gets its own transaction. BeginTransaction sits outside the Try, so a failure
         ' there throws instead of returning False.
         mtrnOracle = mcnnMate.BeginTransaction()
@@ -219,7 +214,7 @@ Public Class mclsZAIDY
                 .Connection = mcnnMate
             End With
             mcmdMate.Transaction = mtrnOracle
-            intROWS = mcmdMate.ExecuteNonQuery()
+            mcmdMate.ExecuteNonQuery()
             mtrnOracle.Commit()     'ORACLE
             fncsql_write_Exec = True
 
